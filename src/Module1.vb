@@ -1,0 +1,119 @@
+Option Explicit On 
+
+Imports System.Diagnostics
+Imports System.Threading
+Imports System.Timers
+Imports com.sap.bi.et.reporting
+Imports com.sap.bi.et.precalculation
+Imports Microsoft.Win32
+Imports System.Runtime.Remoting
+Imports System.Runtime.Remoting.Channels
+Imports System.Runtime.Remoting.Channels.Ipc
+
+
+Module Module1
+
+    Private Const cRegKeyBase As String = "SAP.BusinessExplorer.Analyzer\BW_PRECALC"
+    Public WithEvents pHost As BExServerHost
+    Private pEvtenlog As EventLog = New EventLog()
+
+    Private pRfcController As BExPreCalcRFCServerImpl
+    Private prfcServer1 As BExPreCalcRFCServerImpl
+    Private pInactiveServer As Hashtable = New Hashtable()
+    Private pLocklist As Boolean = False
+
+    Private WithEvents pTimer As System.Timers.Timer = New System.Timers.Timer()
+    Private pListener As LocalTraceListener
+    Public pRemoteTrace As RemoteTraceIPC
+    Public pchannel = New System.Runtime.Remoting.Channels.Ipc.IpcChannel()
+
+
+    ''' <summary>
+    ''' Needs at least four arguments: args(3) names the trace instance, and args(0) to args(2) are
+    ''' only traced.
+    ''' </summary>
+    Sub Main(ByVal args() As String)
+        Dim vhost As Integer = 0
+
+        pHost = New BExServerHost()
+
+        pListener = New LocalTraceListener(CType(args(3), String))
+        Trace.Listeners.Add(pListener)
+        ' Must run before the first Trace call, because the listener writes through pRemoteTrace.
+        InitializeIPC()
+        Trace.AutoFlush = True
+
+        pRfcController = New BExPreCalcRFCServerImpl(args, pHost)
+        ' Both instances share these handlers, so either can clear the remote trace or stop the
+        ' host.
+        AddHandler pRfcController.clearTrace, AddressOf ClearTrace
+        AddHandler pRfcController.stopHost, AddressOf OnStopHost
+
+
+        'create the new Server instances
+        Try
+            prfcServer1 = New BExPreCalcRFCServerImpl(args, pHost)
+            AddHandler prfcServer1.clearTrace, AddressOf ClearTrace
+            AddHandler prfcServer1.stopHost, AddressOf OnStopHost
+
+            Trace.WriteLine("I,612,try to initialize Event Queue")
+        Catch lerror As System.Exception
+            Trace.WriteLine("E,617,Error initializing Event Queue:" & lerror.Message)
+        End Try
+
+
+        Trace.WriteLine("I,613,All Instances initialized. Host started")
+
+        Trace.WriteLine("Starting Host with 0:" & args(0) & ", 1:" & args(1) & ", 2:" & args(2))
+        pHost.Start()
+        Trace.WriteLine("Host started")
+
+
+        Dim cmd As String
+        cmd = ""
+        ' "quit" must match exactly, while SHOWEXCEL is matched case-insensitively.
+        While CStr(cmd) <> "quit"
+            cmd = Console.ReadLine()
+            If (String.Compare(CStr(cmd), "SHOWEXCEL", True) = 0) Then
+                pRfcController.ToggleVisibleState()
+                prfcServer1.ToggleVisibleState()
+            End If
+            Thread.Sleep(200)
+        End While
+
+    End Sub
+
+    ''' <summary>
+    ''' The port comes from IpcPort, defaulting to 9090; a missing registry key throws here.
+    ''' </summary>
+    Private Sub InitializeIPC()
+        Dim x As Registry
+        ChannelServices.RegisterChannel(pchannel, False)
+        Dim regkey As Microsoft.Win32.RegistryKey
+        regkey = x.ClassesRoot.OpenSubKey(cRegKeyBase)
+        Dim ipcPort As String
+        ipcPort = CStr(regkey.GetValue("IpcPort", "9090"))
+
+        Dim remoteobj As Object
+
+        remoteobj = New WellKnownClientTypeEntry(GetType(RemoteTraceIPC), "ipc://localhost:" & ipcPort & "/RemoteTraceIPC.rem")
+        ' After this registration, New RemoteTraceIPC returns a proxy to the trace service, so it
+        ' must come first.
+        RemotingConfiguration.RegisterWellKnownClientType(remoteobj)
+
+        Dim objurl As String
+        Dim msgSink As System.Runtime.Remoting.Messaging.IMessageSink
+        objurl = ""
+        msgSink = pchannel.CreateMessageSink("ipc://localhost:" & ipcPort & "/RemoteTraceIPC.rem", Nothing, objurl)
+
+        pRemoteTrace = New RemoteTraceIPC()
+    End Sub
+
+    Private Sub ClearTrace()
+        pRemoteTrace.clearTrace()
+    End Sub
+
+    Private Sub OnStopHost()
+        pHost.OnStop()
+    End Sub
+End Module
