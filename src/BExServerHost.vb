@@ -32,7 +32,7 @@ Public Class BExServerHost : Inherits SAPServerHost
 
 
     Public Sub AddRFCServerInstance(ByVal iName As String, ByVal iProgid As String, ByVal iGWHost As String, ByVal iGWService As String)
-
+        pRfcServer.Add(New BExPreCalcRFCServerImpl(New String() {"-a" & iProgid, "-g" & iGWHost, "-x" & iGWService, iName}, Me))
     End Sub
 
     ''' <summary>
