@@ -12,6 +12,11 @@ Namespace com.sap.bi.et.precalculation
             End SyncLock
         End Sub
 
+        ''' <summary>The service keeps its one instance, and so its trace, for as long as it runs.</summary>
+        Public Overrides Function InitializeLifetimeService() As Object
+            Return Nothing
+        End Function
+
         Public Sub clearTrace()
             SyncLock pLines
                 Console.WriteLine("Trace cleared: " & pLines.Count & " lines removed.")
