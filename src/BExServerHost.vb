@@ -55,14 +55,14 @@ Public Class BExServerHost : Inherits SAPServerHost
 
             ' A failed read leaves the values set so far in place.
             Try
-                If CBool(regkey.GetValue("RECONNECT_TIME", True)) Then
+                If CBool(regkey.GetValue("RECONNECT_TIME", False)) Then
                     vReconnectTime = CInt(regkey.GetValue("RECONNECT_TIME", ""))
                 Else
                     vReconnectTime = 1200
                 End If
                 BExTrace.WriteLine("RECONNECT_TIME. - " & vReconnectTime)
 
-                If CBool(regkey.GetValue("RECONNECT_COUNT", True)) Then
+                If CBool(regkey.GetValue("RECONNECT_COUNT", False)) Then
                     vMaxReconnectCount = CInt(regkey.GetValue("RECONNECT_COUNT", ""))
                 Else
                     vMaxReconnectCount = cMaxRestartCount
@@ -72,6 +72,7 @@ Public Class BExServerHost : Inherits SAPServerHost
             Catch ex As System.Exception
 
             End Try
+            regkey.Close()
             ' The reconnect time in seconds is spread across the attempts, e.g. 1200 / 40 * 1000 =
             ' 30000 ms per attempt.
             vSleepTime = CInt(vReconnectTime / vMaxReconnectCount * 1000)

@@ -76,7 +76,7 @@ Module Module1
             cmd = Console.ReadLine()
             If (String.Compare(CStr(cmd), "SHOWEXCEL", True) = 0) Then
                 pRfcController.ToggleVisibleState()
-                prfcServer1.ToggleVisibleState()
+                If Not prfcServer1 Is Nothing Then prfcServer1.ToggleVisibleState()
             End If
             Thread.Sleep(200)
         End While

@@ -91,6 +91,14 @@ Public Class WorkerTests
             Assert.InRange(watch.ElapsedMilliseconds, 190, 5000)
             Assert.Contains("Sleep Time. - 200", log.ToString())
 
+            ' A missing RECONNECT_TIME falls back to 1200 seconds.
+            Using key As RegistryKey = Registry.ClassesRoot.OpenSubKey(BwPrecalcKey, True)
+                key.DeleteValue("RECONNECT_TIME")
+            End Using
+            SetSetting("RECONNECT_COUNT", 12000)
+            Assert.Equal(ActionOnServerException.Retry, host.OnServerException(server, New IOException("broken")))
+            Assert.Contains("Sleep Time. - 100", log.ToString())
+
             ' RECONNECT_COUNT 0 falls back to 40 attempts.
             SetSetting("RECONNECT_TIME", 2)
             SetSetting("RECONNECT_COUNT", 0)
