@@ -40,7 +40,6 @@ Public Class BExServerHost : Inherits SAPServerHost
     ''' the maximum; otherwise stops the host and ends the process.
     ''' </summary>
     Public Overrides Function OnServerException(ByVal iServer As SAP.Connector.SAPServer, ByVal iException As System.Exception) As SAP.Connector.ActionOnServerException
-        Dim x As Registry
         Dim lreturn As SAP.Connector.ActionOnServerException
         Dim vMaxReconnectCount As Integer = cMaxRestartCount
         Dim vReconnectTime As Integer
@@ -50,7 +49,7 @@ Public Class BExServerHost : Inherits SAPServerHost
         BExTrace.WriteLine("The connection to the MultiInstance server " & iServer.SAPGatewayHost & " was broken")
         BExTrace.WriteLine("Exception: " & iException.Message)
         Dim regkey As Microsoft.Win32.RegistryKey
-        regkey = x.ClassesRoot.OpenSubKey("SAP.BusinessExplorer.Analyzer\BW_PRECALC")
+        regkey = Registry.ClassesRoot.OpenSubKey("SAP.BusinessExplorer.Analyzer\BW_PRECALC")
         If Not regkey Is Nothing Then
 
             ' A failed read leaves the values set so far in place.
@@ -131,10 +130,9 @@ Public Class BExServerHost : Inherits SAPServerHost
     ''' </summary>
     Public ReadOnly Property TraceActive() As Boolean
         Get
-            Dim x As Registry
             Try
                 Dim regkey As Microsoft.Win32.RegistryKey
-                regkey = x.ClassesRoot.OpenSubKey(cRegKeyBase)
+                regkey = Registry.ClassesRoot.OpenSubKey(cRegKeyBase)
                 Return CBool(IIf(CStr(regkey.GetValue("Trace", "")) = "", False, True))
             Catch lerr As System.Exception
                 Return False

@@ -87,10 +87,9 @@ Module Module1
     ''' The port comes from IpcPort, defaulting to 9090; a missing registry key throws here.
     ''' </summary>
     Private Sub InitializeIPC()
-        Dim x As Registry
         ChannelServices.RegisterChannel(pchannel, False)
         Dim regkey As Microsoft.Win32.RegistryKey
-        regkey = x.ClassesRoot.OpenSubKey(cRegKeyBase)
+        regkey = Registry.ClassesRoot.OpenSubKey(cRegKeyBase)
         Dim ipcPort As String
         ipcPort = CStr(regkey.GetValue("IpcPort", "9090"))
 
