@@ -133,7 +133,7 @@ Public Class BExServerHost : Inherits SAPServerHost
             Try
                 Dim regkey As Microsoft.Win32.RegistryKey
                 regkey = Registry.ClassesRoot.OpenSubKey(cRegKeyBase)
-                Return CBool(IIf(CStr(regkey.GetValue("Trace", "")) = "", False, True))
+                Return CStr(regkey.GetValue("Trace", "")) <> ""
             Catch lerr As System.Exception
                 Return False
             End Try

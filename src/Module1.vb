@@ -33,11 +33,9 @@ Module Module1
     ''' only traced.
     ''' </summary>
     Sub Main(ByVal args() As String)
-        Dim vhost As Integer = 0
-
         pHost = New BExServerHost()
 
-        pListener = New LocalTraceListener(CType(args(3), String))
+        pListener = New LocalTraceListener(args(3))
         Trace.Listeners.Add(pListener)
         ' Must run before the first Trace call, because the listener writes through pRemoteTrace.
         InitializeIPC()
@@ -72,9 +70,9 @@ Module Module1
         Dim cmd As String
         cmd = ""
         ' "quit" must match exactly, while SHOWEXCEL is matched case-insensitively.
-        While CStr(cmd) <> "quit"
+        While cmd <> "quit"
             cmd = Console.ReadLine()
-            If (String.Compare(CStr(cmd), "SHOWEXCEL", True) = 0) Then
+            If (String.Compare(cmd, "SHOWEXCEL", True) = 0) Then
                 pRfcController.ToggleVisibleState()
                 If Not prfcServer1 Is Nothing Then prfcServer1.ToggleVisibleState()
             End If
@@ -93,17 +91,13 @@ Module Module1
         Dim ipcPort As String
         ipcPort = CStr(regkey.GetValue("IpcPort", "9090"))
 
-        Dim remoteobj As Object
-
-        remoteobj = New WellKnownClientTypeEntry(GetType(RemoteTraceIPC), "ipc://localhost:" & ipcPort & "/RemoteTraceIPC.rem")
         ' After this registration, New RemoteTraceIPC returns a proxy to the trace service, so it
         ' must come first.
-        RemotingConfiguration.RegisterWellKnownClientType(remoteobj)
+        RemotingConfiguration.RegisterWellKnownClientType(New WellKnownClientTypeEntry(GetType(RemoteTraceIPC), "ipc://localhost:" & ipcPort & "/RemoteTraceIPC.rem"))
 
         Dim objurl As String
-        Dim msgSink As System.Runtime.Remoting.Messaging.IMessageSink
         objurl = ""
-        msgSink = pchannel.CreateMessageSink("ipc://localhost:" & ipcPort & "/RemoteTraceIPC.rem", Nothing, objurl)
+        pchannel.CreateMessageSink("ipc://localhost:" & ipcPort & "/RemoteTraceIPC.rem", Nothing, objurl)
 
         pRemoteTrace = New RemoteTraceIPC()
     End Sub
