@@ -15,7 +15,7 @@ Module Module1
 
     Private Const cRegKeyBase As String = "SAP.BusinessExplorer.Analyzer\BW_PRECALC"
     Public WithEvents pHost As BExServerHost
-    Private pEvtenlog As EventLog = New EventLog()
+    Private pEventLog As EventLog = New EventLog()
 
     Private pRfcController As BExPreCalcRFCServerImpl
     Private prfcServer1 As BExPreCalcRFCServerImpl
